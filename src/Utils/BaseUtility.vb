@@ -210,7 +210,7 @@ Public Class BaseUtility
             ' "1/1/" reads the same whether the current culture puts the month or the day first.
             firstDay = DateValue(strFirstDay)
             ' DayNumber is the count of days before the year's first Sunday, so weeks are counted
-            ' from Sunday.
+            ' from Sunday and the days before the first Sunday make week 0.
             Select Case firstDay.DayOfWeek
                 Case DayOfWeek.Sunday
                     DayNumber = 0
@@ -232,7 +232,7 @@ Public Class BaseUtility
             If DayOfYear Mod 7 = 0 Then
                 Return CInt(DayOfYear / 7)
             Else
-                Return CInt(DayOfYear \ 7 + 1)
+                Return CInt(Floor(DayOfYear / 7) + 1)
             End If
 
         End Function
