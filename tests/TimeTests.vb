@@ -6,7 +6,8 @@ Public Class TimeTests
     Public Sub WaitTakesAtLeastTheTime()
         Dim Watch = Diagnostics.Stopwatch.StartNew()
         Time.Wait(200)
-        Assert.True(Watch.ElapsedMilliseconds >= 200, Watch.ElapsedMilliseconds.ToString())
+        ' The tick count starts in the middle of a millisecond, so allow that one.
+        Assert.True(Watch.Elapsed.TotalMilliseconds >= 199, Watch.Elapsed.TotalMilliseconds.ToString())
     End Sub
 
     <Fact>
