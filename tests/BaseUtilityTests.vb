@@ -98,6 +98,7 @@ Public Class NumberFormatTests
         Assert.Equal("001234", Convert.IntToHex(4660, 6))
         Assert.Equal("34", Convert.IntToHex(4660, 2))
         Assert.Equal("0000", Convert.IntToHex(0, 4))
+        Assert.Equal("FFFFFFFF", Convert.IntToHex(-1, 8))
     End Sub
 
     <Fact>
@@ -117,6 +118,7 @@ Public Class NumberFormatTests
         Assert.Equal(-2.5F, Convert.IEEEHexStringToFloat(Convert.FloatToIEEEHexString(-2.5)))
         Assert.Equal(CSng(2 ^ -140), Convert.IEEEHexStringToFloat(Convert.FloatToIEEEHexString(CSng(2 ^ -140))))
         Assert.Equal(0.0F, Convert.IEEEHexStringToFloat("7F800000"))
+        Assert.Equal(0.0F, Convert.IEEEHexStringToFloat("3F80"))
     End Sub
 
     <Fact>

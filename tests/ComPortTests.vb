@@ -44,10 +44,8 @@ Public Class ComPortTests
         Assert.True(OpenPort())
         Reports.Clear()
         Assert.True(Port.SendBytes({&H1, &HAB}))
-        ' SendLine discards the output buffer first, so the bytes must be through before it.
-        Assert.Equal(New Byte() {&H1, &HAB}, Device.Receive(2))
         Assert.True(Port.SendLine("AB"))
-        Assert.Equal(New Byte() {&H41, &H42, &HA, &HD}, Device.Receive(4))
+        Assert.Equal(New Byte() {&H1, &HAB, &H41, &H42, &HA, &HD}, Device.Receive(6))
         Assert.Equal({"tx: 01 AB ", "tx: 41 42 "}, Reports)
     End Sub
 

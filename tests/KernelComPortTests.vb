@@ -32,6 +32,26 @@ Public Class KernelComPortTests
     End Sub
 
     <Fact>
+    Public Sub OpenTwiceStartsOneReader()
+        Dim Blocks As New ConcurrentQueue(Of Byte())
+        AddHandler Port.OnDataInBuffer, Sub(s, b) Blocks.Enqueue(b)
+        ' The second reader's start is a race, so it takes a few tries to show.
+        For Attempt As Integer = 1 To 10
+            Assert.True(OpenPort())
+            Assert.True(OpenPort())
+            Device.Send({1, 2, 3, 4, 5, 6, 7, 8})
+            Dim until As Date = Now.AddSeconds(5)
+            Do While Blocks.IsEmpty AndAlso Now < until
+                Threading.Thread.Sleep(10)
+            Loop
+            Threading.Thread.Sleep(100)
+            Port.Terminate()
+            Assert.Equal(New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, Assert.Single(Blocks))
+            Blocks.TryDequeue(Nothing)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub WritesArriveAndAreTraced()
         Dim Reports As New ConcurrentQueue(Of String)
         AddHandler Port.OnTxReport, Sub(s, m) Reports.Enqueue(m)

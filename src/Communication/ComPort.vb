@@ -225,9 +225,9 @@ Public Class ComPort
                     _serialPort.Close()
                 End If
             Catch ex As Exception
-                ' An error in the close steps is not passed on. Close still raises the closed
-                ' events below and returns True.
+                ' An error in the close steps is passed on, so Close reports it and returns False.
                 StopFlag = False
+                Throw
             End Try
             RaiseEvent OnComPortStatusReport(Me, "Com port close")
             RaiseEvent OnPortStateChange(Me, False)
@@ -446,7 +446,6 @@ Public Class ComPort
                     ' DataReceived sees are the ones that arrive after this line was sent.
                     Try
                         _serialPort.DiscardInBuffer()
-                        _serialPort.DiscardOutBuffer()
                     Catch ex As Exception
                     End Try
                     ' Appends line feed then carriage return, in that order. The string is encoded

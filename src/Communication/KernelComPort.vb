@@ -39,6 +39,8 @@ Public Class KernelComPort
             Me.QuitThread = False
             If (Not Me.ThreadRunning) Then
                 Me.ReadT = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf Me.ReadThread))
+                ' Set before the start, so a second Open right after this one starts no other reader.
+                Me.ThreadRunning = True
                 Me.ReadT.Start()
             End If
             Return True

@@ -447,19 +447,20 @@ Public Class BaseUtility
 
         ''' <summary>
         ''' Emits two digits per byte, then keeps the rightmost NumberOfDigit digits or pads with
-        ''' zeros. 4660 (1234) gives "001234" for 6 digits and "34" for 2.
+        ''' zeros. 4660 (1234) gives "001234" for 6 digits and "34" for 2. A negative number gives its
+        ''' 32-bit two's complement, so -1 gives "FFFFFFFF" for 8 digits.
         ''' </summary>
         Public Shared Function IntToHex(ByVal piLong As Integer, ByVal NumberOfDigit As Integer) As String
-            Dim iVal As Integer
+            Dim iVal As Long
             Dim hexString As String = ""
             Dim tmp As String
-            Dim iLong As Integer = piLong
+            Dim iLong As Long = piLong
             ' Zero needs its own branch because the loop below would leave the string empty.
             If iLong = 0 Then
                 Return New String("0", NumberOfDigit)
             End If
 
-            If iLong < 0 Then iLong = 2147483648.0# + iLong
+            If iLong < 0 Then iLong = 4294967296.0# + iLong
             If iLong > 0 Then
 
                 While iLong > 0
@@ -613,7 +614,8 @@ Public Class BaseUtility
             Dim exposant As Long
             Dim signe As Single
 
-            ' Needs exactly eight uppercase hex digits, the 32-bit pattern of a single.
+            ' Needs exactly eight uppercase hex digits, the 32-bit pattern of a single. Anything else
+            ' returns 0.
             If Not Value Is Nothing AndAlso IsHexadecimalString(Value) AndAlso Len(Value) = 8 Then
                 value2 = CLng("&H" & Value)
 
@@ -642,7 +644,7 @@ Public Class BaseUtility
                     End If
                 End If
             Else
-                IEEEHexStringToFloat = ""
+                IEEEHexStringToFloat = 0
             End If
         End Function
 
