@@ -14,6 +14,17 @@ Public Class KernelComPortTests
         Return Port.Open(21, 9600, 8, Rs232.DataParity.None, Rs232.DataStopBit.One, 256)
     End Function
 
+    ''' <summary>
+    ''' Waits up to five seconds for the first item, then 200 ms more for any that follow it.
+    ''' </summary>
+    Private Shared Sub WaitForItems(Of T)(ByVal Queue As ConcurrentQueue(Of T))
+        Dim until As Date = Now.AddSeconds(5)
+        Do While Queue.IsEmpty AndAlso Now < until
+            Threading.Thread.Sleep(10)
+        Loop
+        Threading.Thread.Sleep(200)
+    End Sub
+
     <Fact>
     Public Sub BytesFromTheDeviceArriveAsOneBlock()
         Dim Blocks As New ConcurrentQueue(Of Byte())
@@ -22,11 +33,7 @@ Public Class KernelComPortTests
         AddHandler Port.OnRxReport, Sub(s, m) Reports.Enqueue(m)
         Assert.True(OpenPort())
         Device.Send({1, 2, 3})
-        Dim until As Date = Now.AddSeconds(5)
-        Do While Reports.Count = 0 AndAlso Now < until
-            Threading.Thread.Sleep(10)
-        Loop
-        Threading.Thread.Sleep(200)
+        WaitForItems(Reports)
         Assert.Equal({"01 02 03 "}, Reports)
         Assert.Equal(New Byte() {1, 2, 3}, Assert.Single(Blocks))
     End Sub
@@ -40,11 +47,7 @@ Public Class KernelComPortTests
             Assert.True(OpenPort())
             Assert.True(OpenPort())
             Device.Send({1, 2, 3, 4, 5, 6, 7, 8})
-            Dim until As Date = Now.AddSeconds(5)
-            Do While Blocks.IsEmpty AndAlso Now < until
-                Threading.Thread.Sleep(10)
-            Loop
-            Threading.Thread.Sleep(100)
+            WaitForItems(Blocks)
             Port.Terminate()
             Assert.Equal(New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, Assert.Single(Blocks))
             Blocks.TryDequeue(Nothing)
