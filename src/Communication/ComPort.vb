@@ -11,7 +11,7 @@ Public Class ComPort
 
 #Region "Constants"
     'CONSTANT DECLARATIONS
-    Public Const TIME_DELAY_FOR_CLOSING_PORT As ULong = &H32UL
+    Public Const TIME_DELAY_FOR_CLOSING_PORT As ULong = 50UL
 #End Region
 
     'CLASS VARIABLES
@@ -134,7 +134,6 @@ Public Class ComPort
         End Try
     End Function
     Public Function SetBootRomMode(ByVal Enabled As Boolean) As Boolean
-        Dim Wait As Integer
         Try
             ' Enabled drives DTR low and RTS high; disabled drives both low. The lines can be set
             ' while the port is closed.
@@ -146,9 +145,8 @@ Public Class ComPort
                 _serialPort.DtrEnable = False
                 _serialPort.RtsEnable = False
             End If
-            Wait = 250
             ' The wait runs in both cases and blocks the caller, including during construction.
-            VBLibraries.Utils.BaseUtility.Time.Wait(Wait)
+            VBLibraries.Utils.BaseUtility.Time.Wait(250)
             Return True
         Catch ex As Exception
             Return False
@@ -451,7 +449,7 @@ Public Class ComPort
                     ' Appends line feed then carriage return, in that order. The string is encoded
                     ' with the port's Encoding, which can differ from the Asc values shown in the
                     ' Tx report.
-                    _serialPort.Write(Data & ChrW(&HA) & ChrW(&HD))
+                    _serialPort.Write(Data & vbLf & vbCr)
                     Return True
                 Catch ex As Exception
                     RaiseEvent OnComPortError(Me, "The application has encountered an error while transmitting data on the com port: " & ex.Message)
@@ -530,8 +528,7 @@ Public Class ComPort
         _serialPort = New SerialPort
         'Setup defauls
         SetPortName("COM1")
-        ' &H4B00 is 19200 baud.
-        SetPortBaudRate(&H4B00)
+        SetPortBaudRate(19200)
         SetPortParity(Parity.None)
         SetPortDataBits(8)
         SetPortStopBits(System.IO.Ports.StopBits.One)
