@@ -145,7 +145,6 @@ Public Class BaseUtility
     ''' </summary>
     Public Shared Function RemoveSpace(ByVal MyString As String) As String
         Try
-            Dim i As Integer
             RemoveSpace = ""
             For Each MyChar In MyString
                 If Not (CStr(MyChar) = " ") Then
@@ -609,26 +608,26 @@ Public Class BaseUtility
         'Translate a single precision hexadecimal string in ieee format string of hex
         Public Shared Function IEEEHexStringToFloat(ByVal Value As String) As Single
             Dim i As Integer
-            Dim value2 As Long
-            Dim value1 As Single
+            Dim Bits As Long
+            Dim Fraction As Single
             Dim exposant As Long
             Dim signe As Single
 
             ' Needs exactly eight uppercase hex digits, the 32-bit pattern of a single. Anything else
             ' returns 0.
             If Not Value Is Nothing AndAlso IsHexadecimalString(Value) AndAlso Len(Value) = 8 Then
-                value2 = CLng("&H" & Value)
+                Bits = CLng("&H" & Value)
 
-                If value2 < &H7FFFFFFF Then signe = 1 Else signe = -1
+                If Bits < &H7FFFFFFF Then signe = 1 Else signe = -1
 
                 ' The exponent field is bits 23 to 30. For "3F800000" it is 127 and the fraction
                 ' is 0, so the result is 1.
-                exposant = value2 And &H7F800000
+                exposant = Bits And &H7F800000
                 exposant = exposant / 2 ^ 23
 
-                value1 = 0
+                Fraction = 0
                 For i = 22 To 0 Step -1
-                    If (value2 And 2 ^ i) <> 0 Then value1 = value1 + 2 ^ (i - 23)
+                    If (Bits And 2 ^ i) <> 0 Then Fraction = Fraction + 2 ^ (i - 23)
                 Next i
 
                 ' Exponent 255 (the infinity and NaN patterns) returns 0.
@@ -638,9 +637,9 @@ Public Class BaseUtility
                     ' Exponent 0 is the subnormal form: there is no implicit 1 and the scale is
                     ' fixed at 2^-126.
                     If exposant = 0 Then
-                        IEEEHexStringToFloat = signe * 2 ^ (-126) * value1
+                        IEEEHexStringToFloat = signe * 2 ^ (-126) * Fraction
                     Else
-                        IEEEHexStringToFloat = signe * 2 ^ (exposant - 127) * (1 + value1)
+                        IEEEHexStringToFloat = signe * 2 ^ (exposant - 127) * (1 + Fraction)
                     End If
                 End If
             Else
@@ -803,8 +802,8 @@ Public Class BaseUtility
         ''' ignored.
         ''' </summary>
         Public Shared Function ComputeCheckSum(ByVal Primitive As String) As Byte
-            'Calculating the partial sum of the Primitve
-            Dim Lenght, Position As Integer
+            'Calculating the partial sum of the Primitive
+            Dim Position As Integer
             ' A Single holds every integer up to 2^24 exactly, so the sum stays exact for up to
             ' 65793 bytes of FF.
             Dim PartialSum As Single = 0
