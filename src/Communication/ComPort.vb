@@ -467,7 +467,7 @@ Public Class ComPort
     End Function
     Public Shared Function AutodetectPort() As String()
         Dim EquippedPorts As String()
-        Dim PortNames As String
+        Dim FoundPortName As String
         Dim Index As Integer
 
         ' With no ports found, or an error before the first port, the result is one element
@@ -476,9 +476,9 @@ Public Class ComPort
         Index = 0
         Try
             'Search for available COM ports in the system
-            For Each PortNames In My.Computer.Ports.SerialPortNames
+            For Each FoundPortName In My.Computer.Ports.SerialPortNames
                 ReDim Preserve EquippedPorts(Index)
-                EquippedPorts(Index) = PortNames
+                EquippedPorts(Index) = FoundPortName
                 Index = Index + 1
             Next
             'sort array, from COM1 to COMXXX
@@ -488,10 +488,10 @@ Public Class ComPort
         Return EquippedPorts
     End Function
     Public Shared Function AutodetectPortManual() As String()
-        Dim NumberOfPorts As Short
+        Dim PortNumber As Short
         Dim EquippedPorts As String()
         Dim Index As Short
-        Dim ShellPort As New SerialPort
+        Dim ProbePort As New SerialPort
         Dim NewPortName As String
 
         'autodetect if there is an available port
@@ -499,12 +499,12 @@ Public Class ComPort
         Index = 0
 
         'Search for available COM ports in the system
-        For NumberOfPorts = 1 To 255
+        For PortNumber = 1 To 255
             Try
-                NewPortName = "COM" & NumberOfPorts
-                ShellPort.PortName = NewPortName
+                NewPortName = "COM" & PortNumber
+                ProbePort.PortName = NewPortName
                 Try
-                    ShellPort.Open()
+                    ProbePort.Open()
                     ReDim Preserve EquippedPorts(Index)
                     EquippedPorts(Index) = NewPortName
                     Index = Index + 1
@@ -513,7 +513,7 @@ Public Class ComPort
             Catch ex As Exception
             Finally
                 Try
-                    ShellPort.Close()
+                    ProbePort.Close()
                 Catch ex As Exception
                 End Try
             End Try
