@@ -38,7 +38,7 @@ Public Class KernelComPort
             End If
             Me.QuitThread = False
             If (Not Me.ThreadRunning) Then
-                Me.ReadT = New System.Threading.Thread(New System.Threading.ThreadStart(AddressOf Me.ReadThread))
+                Me.ReadT = New System.Threading.Thread(AddressOf Me.ReadThread)
                 ' Set before the start, so a second Open right after this one starts no other reader.
                 Me.ThreadRunning = True
                 Me.ReadT.Start()
@@ -85,7 +85,7 @@ Public Class KernelComPort
                     ' The array starts with one element, and ReDim Preserve buffer(i) with i = 0
                     ' keeps that size, so three bytes read give a 3-byte array rather than 4.
                     Dim buffer() As Byte = {0}
-                    Dim Temp As Byte
+                    Dim RxByte As Byte
                     Dim i As Integer = 0
 
                     Try
@@ -94,10 +94,10 @@ Public Class KernelComPort
                         While Read(1) > 0
 
 
-                            Temp = InputStream(0)
-                            strTmp += String.Format("{0:X2}", Temp) + " "
+                            RxByte = InputStream(0)
+                            strTmp += String.Format("{0:X2}", RxByte) + " "
                             ReDim Preserve buffer(i)
-                            buffer(i) = Temp
+                            buffer(i) = RxByte
                             i += 1
                             Wait()
                         End While
