@@ -268,7 +268,7 @@ Public Class BaseUtility
         Public Shared Function DisplayElapsedTime(ByVal TickCount As ULong) As String
             Try
 
-                Dim ShortTemp As Int16
+                Dim UnitCount As Int16
                 Dim strElapsedTime As String = ""
                 Dim TimeInSeconds As ULong
 
@@ -276,24 +276,24 @@ Public Class BaseUtility
                 ' ties to even, so 1500 ms and 2500 ms both count as 2 seconds. Later divisions
                 ' are exact because the remainder is subtracted first.
                 TimeInSeconds = TickCount / 1000
-                ShortTemp = TimeInSeconds Mod 60 ' 61%60=1 remainder 1
-                strElapsedTime = String.Format("{0} seconds", ShortTemp)
+                UnitCount = TimeInSeconds Mod 60 ' 61%60=1 remainder 1
+                strElapsedTime = String.Format("{0} seconds", UnitCount)
 
-                TimeInSeconds = TimeInSeconds - ShortTemp ' seconds MOD 60
+                TimeInSeconds = TimeInSeconds - UnitCount ' seconds MOD 60
 
                 If TimeInSeconds = 0 Then Return strElapsedTime
 
                 TimeInSeconds = TimeInSeconds / 60 'get the time in minutes ex: 61 sec/60 = 1
-                ShortTemp = TimeInSeconds Mod 60
-                strElapsedTime = String.Format("{0} minutes, ", ShortTemp) & strElapsedTime
-                TimeInSeconds = TimeInSeconds - ShortTemp
+                UnitCount = TimeInSeconds Mod 60
+                strElapsedTime = String.Format("{0} minutes, ", UnitCount) & strElapsedTime
+                TimeInSeconds = TimeInSeconds - UnitCount
 
                 If TimeInSeconds = 0 Then Return strElapsedTime
 
                 TimeInSeconds = TimeInSeconds / 60 'get the time in hour
-                ShortTemp = TimeInSeconds Mod 24
-                strElapsedTime = String.Format("{0} hours, ", ShortTemp) & strElapsedTime
-                TimeInSeconds = TimeInSeconds - ShortTemp
+                UnitCount = TimeInSeconds Mod 24
+                strElapsedTime = String.Format("{0} hours, ", UnitCount) & strElapsedTime
+                TimeInSeconds = TimeInSeconds - UnitCount
 
                 If TimeInSeconds = 0 Then Return strElapsedTime
 
