@@ -208,29 +208,23 @@ Public Class ComPort
     End Function
     Public Function Close() As Boolean
         Try
-
-            Try
-                ' Set before the wait so a receive pass already running sees the flag and exits
-                ' before the buffers are discarded and the port closes.
-                StopFlag = True
-                If _serialPort.IsOpen Then
-                    VBLibraries.Utils.BaseUtility.Time.Wait(TIME_DELAY_FOR_CLOSING_PORT)
-                    Try
-                        _serialPort.DiscardInBuffer()
-                        _serialPort.DiscardOutBuffer()
-                    Catch ex As Exception
-                    End Try
-                    _serialPort.Close()
-                End If
-            Catch ex As Exception
-                ' An error in the close steps is passed on, so Close reports it and returns False.
-                StopFlag = False
-                Throw
-            End Try
+            ' Set before the wait so a receive pass already running sees the flag and exits
+            ' before the buffers are discarded and the port closes.
+            StopFlag = True
+            If _serialPort.IsOpen Then
+                VBLibraries.Utils.BaseUtility.Time.Wait(TIME_DELAY_FOR_CLOSING_PORT)
+                Try
+                    _serialPort.DiscardInBuffer()
+                    _serialPort.DiscardOutBuffer()
+                Catch ex As Exception
+                End Try
+                _serialPort.Close()
+            End If
             RaiseEvent OnComPortStatusReport(Me, "Com port close")
             RaiseEvent OnPortStateChange(Me, False)
             Return True
         Catch ex As Exception
+            ' An error in the close steps is reported, and receiving is left enabled.
             StopFlag = False
             RaiseEvent OnComPortError(Me, "The application has encountered an error while trying to close the com port: " & ex.Message)
             Return False
