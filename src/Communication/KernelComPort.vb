@@ -78,7 +78,6 @@ Public Class KernelComPort
     ''' <remarks></remarks>
     Private Sub ReadThread()
         Try
-            Me.ThreadRunning = True
             While ((Me.QuitThread = False) AndAlso (Me.IsOpen))
                 Try
                     Dim strTmp As String = ""
